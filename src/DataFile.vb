@@ -331,6 +331,7 @@
     End Function
 
     Private Shared Sub Load3drp(ByVal result As DataFile)
+        result.UseSparseGridRendering = True
         Using reader As IO.StreamReader = New IO.StreamReader(result.FilePath)
             Dim line As String = reader.ReadLine()
             Dim dataStarted As Boolean
@@ -378,6 +379,7 @@
     ''' before it.
     ''' </summary>
     Private Shared Sub LoadJson(ByVal result As DataFile)
+        result.UseSparseGridRendering = True
         Using reader As IO.StreamReader = New IO.StreamReader(result.FilePath)
             Dim gain As Double
             Dim gainSectionStarted As Boolean
