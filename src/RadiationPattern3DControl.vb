@@ -565,7 +565,7 @@ Public Class RadiationPattern3DControl
                 points.ColorIndex)
         Next
 
-        Dim surface = RasterizeSurface(projected, faces, width, height)
+        Dim surface = RasterizeSurface(projected, If(interactionMode, interactiveFaces, faces), width, height)
         e.Graphics.DrawImageUnscaled(surface, 0, 0)
 
         DrawOverlay(e.Graphics)
