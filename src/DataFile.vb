@@ -917,7 +917,7 @@
         Dim previousValue As Double
         If Not values.TryGetValue(peakIndex, previousValue) Then Return Nothing
 
-        Dim stepCount As Integer
+        Dim stepCount As Integer, previousStep As Integer
         For stepCount = 1 To 360
             ' direction × stepCount is never below -360, so adding 3600 keeps the Mod result
             ' non-negative. Missing angles are skipped. A curve that never reaches the threshold
@@ -926,9 +926,10 @@
             Dim value As Double
             If Not values.TryGetValue(index, value) Then Continue For
             If value <= threshold Then
-                Return stepCount - 1 + InterpolationFraction(previousValue, value, threshold)
+                Return previousStep + (stepCount - previousStep) * InterpolationFraction(previousValue, value, threshold)
             End If
             previousValue = value
+            previousStep = stepCount
         Next
 
         Return Nothing
