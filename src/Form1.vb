@@ -264,7 +264,7 @@ Public Class Form1
         exportButtonPanel.Controls.Add(btnExportMetrics)
         exportButtonPanel.Controls.Add(splitter)
         splitContainer.Panel1.Controls.Add(exportButtonPanel)
-        exportButtonPanel.BringToFront()
+        exportButtonPanel.SendToBack()
         AddHandler exportButtonPanel.Resize, Sub() UpdateExportButtonLayout()
     End Sub
 

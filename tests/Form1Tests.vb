@@ -354,6 +354,7 @@ Public Class Form1Tests
                          Dim list = ControlNamed(Of ListBox)(form, "lstFiles")
                          Dim bar = ControlNamed(Of TechScrollBar)(form, "filesScrollBar")
                          Assert.True(bar.Visible)
+                         Assert.InRange(Math.Max(list.Bottom, bar.Bottom), 0, ControlNamed(Of Panel)(form, "exportButtonPanel").Top)
                          Assert.Equal(41 - list.ClientSize.Height \ list.ItemHeight, bar.Maximum)
 
                          Dim wheel = Message.Create(list.Handle, &H20A, New IntPtr(-120 << 16), IntPtr.Zero)
