@@ -130,6 +130,7 @@ Public Class Form1
         InitializeMetrics()
         AddHandler lstFiles.ViewportChanged, AddressOf lstFiles_ViewportChanged
         AddHandler filesScrollBar.ValueChanged, AddressOf filesScrollBar_ValueChanged
+        AddHandler splitContainer.SplitterMoved, Sub() UpdateFloatingMetricsLayout()
 
         UpdateFileScrollBar()
         UpdateImportButtonLayout()

@@ -375,4 +375,16 @@ Public Class Form1Tests
                      End Sub)
     End Sub
 
+    <Fact>
+    Public Sub MetricCardsFollowTheSplitterBothWays()
+        WithMainForm(Sub(form)
+                         Dim split = ControlNamed(Of SplitContainer)(form, "splitContainer")
+                         Dim metrics = ControlNamed(Of Panel)(form, "metricsPanel")
+                         For Each distance In {700, 200}
+                             split.SplitterDistance = distance
+                             Assert.Equal(split.Panel2.ClientSize.Width - 14, metrics.Right)
+                         Next
+                     End Sub)
+    End Sub
+
 End Class
