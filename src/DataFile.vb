@@ -897,9 +897,9 @@
                                                        ByVal threshold As Double) As Double?
         If curve.Length < 3 Then Return Nothing
 
-        ' Keys are whole degrees, so angles must round to distinct integers. Otherwise
-        ' ToDictionary throws ArgumentException.
-        Dim values As Dictionary(Of Integer, Double) = curve.ToDictionary(Function(point) CInt(point.Angle), Function(point) point.Value)
+        ' Keys are whole degrees. Where steps finer than a degree round several angles to one
+        ' key, the angle nearest to it is kept.
+        Dim values As Dictionary(Of Integer, Double) = curve.GroupBy(Function(point) CInt(point.Angle)).ToDictionary(Function(group) group.Key, Function(group) group.OrderBy(Function(point) Math.Abs(point.Angle - group.Key)).First().Value)
         Dim peakIndex As Integer = CInt(peakAngle) Mod 360
         Dim lowerCrossing As Double? = FindCircularCrossing(values, peakIndex, -1, threshold)
         Dim upperCrossing As Double? = FindCircularCrossing(values, peakIndex, 1, threshold)

@@ -131,6 +131,10 @@ Public Class DataFileTests
         Dim data = DataFile.Load(WriteLegacy(Path.Combine(TempFolder(), "turned.txt"), boresightPhi:=350, azimuthSlope:=3 / 27.5))
 
         Assert.Equal(55.0, data.CalculatedHbw.Value, 6)
+
+        ' Half-degree phi steps round two angles to some whole degrees.
+        Dim fine = DataFile.Load(WriteLegacy(Path.Combine(TempFolder(), "fine.txt"), phiStep:=0.5))
+        Assert.Equal(60.0, fine.CalculatedHbw.Value, 6)
     End Sub
 
     <Fact>
