@@ -61,8 +61,11 @@
     End Function
 
     Public Sub RecalculateAngularRegionMetrics(nominalSectorPhi As Double)
-        AngularRegionNominalSectorPhi = Clamp(nominalSectorPhi, 0.0, 360.0)
-        CalculateAngularRegionMetrics(Me)
+        ' The export workers recalculate the files shown in the UI too, so each file is its own lock.
+        SyncLock Me
+            AngularRegionNominalSectorPhi = Clamp(nominalSectorPhi, 0.0, 360.0)
+            CalculateAngularRegionMetrics(Me)
+        End SyncLock
     End Sub
 
     Private Shared Sub LoadLegacyTxt(ByVal result As DataFile)

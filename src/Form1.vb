@@ -886,24 +886,30 @@ Public Class Form1
                                                              Dim shouldReport As Boolean
                                                              Try
                                                                  Dim data = item.Data
-                                                                 ' Files never opened in the UI have no Data. They
-                                                                 ' are loaded here with only an imported companion,
-                                                                 ' and the result is not stored on the item.
-                                                                 If data Is Nothing Then
-                                                                     data = DataFile.Load(
-                                                                         item.FilePath,
-                                                                         GetImportedCompanionPath(item.FilePath, importedPaths),
-                                                                         False,
-                                                                         nominalSectorPhi)
-                                                                 Else
-                                                                     ' Files already loaded are brought in place to the
-                                                                     ' export's phi. The same DataFile objects are the
-                                                                     ' ones shown in the UI.
-                                                                     EnsureAngularRegionMetrics(data, nominalSectorPhi)
-                                                                 End If
+                                                                 ' The UI locks a loaded file to recalculate and read
+                                                                 ' it, so it stays locked here until its row holds
+                                                                 ' the export's phi. A file loaded here is the
+                                                                 ' worker's own, and its item is locked instead.
+                                                                 SyncLock If(data, item)
+                                                                     ' Files never opened in the UI have no Data. They
+                                                                     ' are loaded here with only an imported companion,
+                                                                     ' and the result is not stored on the item.
+                                                                     If data Is Nothing Then
+                                                                         data = DataFile.Load(
+                                                                             item.FilePath,
+                                                                             GetImportedCompanionPath(item.FilePath, importedPaths),
+                                                                             False,
+                                                                             nominalSectorPhi)
+                                                                     Else
+                                                                         ' Files already loaded are brought in place to the
+                                                                         ' export's phi. The same DataFile objects are the
+                                                                         ' ones shown in the UI.
+                                                                         EnsureAngularRegionMetrics(data, nominalSectorPhi)
+                                                                     End If
 
-                                                                 Dim row = BuildCsvRow(item.FileName, data, metricType)
-                                                                 rowText = row
+                                                                     Dim row = BuildCsvRow(item.FileName, data, metricType)
+                                                                     rowText = row
+                                                                 End SyncLock
                                                              Catch ex As Exception
                                                                  Interlocked.Increment(failedCount)
                                                                  rowText = BuildCsvErrorRow(item.FileName, ex.Message)
@@ -1101,7 +1107,11 @@ Public Class Form1
     Private Sub UpdateAngularRegionMetricValues(selectedFile As DataFile)
         Dim region As AngularRegionMetrics = Nothing
         If selectedFile IsNot Nothing Then
-            selectedFile.AngularRegionMetricsByType.TryGetValue(selectedMetricType, region)
+            ' An export may have brought the file to its own phi since it was shown.
+            SyncLock selectedFile
+                EnsureAngularRegionMetrics(selectedFile, nominalSectorPhi)
+                selectedFile.AngularRegionMetricsByType.TryGetValue(selectedMetricType, region)
+            End SyncLock
         End If
 
         UpdateTypeMetricValue("Sector Efficiency", If(region IsNot Nothing, region.SectorEfficiency, Nothing))

@@ -183,6 +183,17 @@ Public Class Form1Tests
                          Assert.Equal("● Nominal Sector φ 已更新为 90°，区域指标已重新计算", Status(form))
                          Assert.NotEqual(before, CardTexts(form)("Sector Efficiency.typeA"))
 
+                         ' An export at 120 that reaches the shown file after the change leaves its cards at 90.
+                         Dim shown = ControlNamed(Of ListBox)(form, "lstFiles").SelectedItem
+                         Dim items = Array.CreateInstance(shown.GetType(), 1)
+                         items.SetValue(shown, 0)
+                         Dim at90 = CardTexts(form)("Sector Efficiency.typeA")
+                         CallPrivate(GetType(Form1), "ExportMetricsCsv", Path.Combine(TempFolder(), "m.csv"), items, New HashSet(Of String), "typeA", 120.0, Nothing)
+                         For Each type In {"TypeB", "TypeA"}
+                             AllControls(form).OfType(Of RadioButton)().Single(Function(radio) radio.Text = type).PerformClick()
+                         Next
+                         Assert.Equal(at90, CardTexts(form)("Sector Efficiency.typeA"))
+
                          box.Text = "400"
                          CallPrivate(form, "NominalSectorPhi_KeyDown", box, New KeyEventArgs(Keys.Enter))
                          Assert.Equal("360", box.Text)
