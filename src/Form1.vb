@@ -831,7 +831,11 @@ Public Class Form1
                 End If
             Next
 
+            ' A kept file that was selected is selected again, so the view, phi and type keep
+            ' following it.
+            Dim previousSelection = lstFiles.SelectedItem
             RebuildGroupedFileList()
+            If keepExistingFiles Then lstFiles.SelectedItem = previousSelection
             lblStatus.Text = UiText.GetText(currentLanguage, "FilesSelected")
         End Using
     End Sub
