@@ -620,29 +620,29 @@
     ''' 180 on the same theta cut. Example: 18 dB against -7 dB gives 25 dB.
     ''' </summary>
     Private Shared Sub CalculateFrontToBackRatio(result As DataFile)
-        Dim backLobePoints = result.Points.
+        Dim poweredPoints = result.Points.
             Where(Function(point) point.MetricValueCo.HasValue).
             Select(Function(point) New With {.Point = point, .Power = TotalMetricPower(point)}).
             Where(Function(point) point.Power > 0.0).
             ToArray()
-        If backLobePoints.Length = 0 Then Exit Sub
+        If poweredPoints.Length = 0 Then Exit Sub
 
-        Dim backLobeMaximum = backLobePoints.OrderByDescending(Function(point) point.Power).First()
-        Dim backLobeTheta As Double = backLobeMaximum.Point.Theta
-        Dim backLobeCutPoints As IEnumerable(Of MeasurementPoint) = result.Points.
-            Where(Function(point) NearlyEqual(point.Theta, backLobeTheta) AndAlso point.MetricValueCo.HasValue)
+        Dim mainLobeMaximum = poweredPoints.OrderByDescending(Function(point) point.Power).First()
+        Dim mainLobeTheta As Double = mainLobeMaximum.Point.Theta
+        Dim mainLobeCutPoints As IEnumerable(Of MeasurementPoint) = result.Points.
+            Where(Function(point) NearlyEqual(point.Theta, mainLobeTheta) AndAlso point.MetricValueCo.HasValue)
 
-        Dim backLobeRegionPoints = backLobeCutPoints.
+        Dim mainLobeCutPowers = mainLobeCutPoints.
             Select(Function(point) New With {.Phi = NormalizePhi(point.Phi), .Power = TotalMetricPower(point)}).
             Where(Function(point) point.Power > 0.0).
             ToArray()
-        If backLobeRegionPoints.Length = 0 Then Exit Sub
+        If mainLobeCutPowers.Length = 0 Then Exit Sub
 
-        Dim mainLobePhi As Double = NormalizePhi(180.0)
-        Dim mainLobePower As Double = backLobeRegionPoints.Where(Function(point) CircularDistance(point.Phi, mainLobePhi) <= 30.0).Select(Function(point) point.Power).DefaultIfEmpty(0.0).Max()
+        Dim backLobePhi As Double = NormalizePhi(180.0)
+        Dim backLobePower As Double = mainLobeCutPowers.Where(Function(point) CircularDistance(point.Phi, backLobePhi) <= 30.0).Select(Function(point) point.Power).DefaultIfEmpty(0.0).Max()
 
-        If mainLobePower > 0.0 Then
-            result.CalculatedFbr = 10.0 * Math.Log10(backLobeMaximum.Power / mainLobePower)
+        If backLobePower > 0.0 Then
+            result.CalculatedFbr = 10.0 * Math.Log10(mainLobeMaximum.Power / backLobePower)
         End If
     End Sub
 
