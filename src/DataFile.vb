@@ -704,49 +704,49 @@
         If Not (result.CalculatedVbw.HasValue AndAlso horizontalBeamwidth.HasValue AndAlso verticalBeamResult IsNot Nothing) Then Exit Sub
         ' The nominal sector is already clamped to 0..360 and is halved below. The default of 120
         ' gives ±60 degrees about phi 0.
-        Dim servicePhiHalfWidth As Double = result.AngularRegionNominalSectorPhi
-        Dim CalculateVbw As Double = result.CalculatedVbw.Value
-        Dim CalculateVbwElevationCenter As Double = verticalBeamResult.Beamwidth
+        Dim nominalSectorPhi As Double = result.AngularRegionNominalSectorPhi
+        Dim verticalBeamwidth As Double = result.CalculatedVbw.Value
+        Dim regionVerticalBeamwidth As Double = verticalBeamResult.Beamwidth
 
         CalculateAngularRegionForType(result,
                                       "typeA",
-                                      Math.Min(90.0, maximumPoint.Theta - CalculateVbw),
-                                      maximumPoint.Theta - CalculateVbw / 2.0,
+                                      Math.Min(90.0, maximumPoint.Theta - verticalBeamwidth),
+                                      maximumPoint.Theta - verticalBeamwidth / 2.0,
                                       165.0,
                                       0.0,
-                                      servicePhiHalfWidth / 2.0)
+                                      nominalSectorPhi / 2.0)
 
         CalculateAngularRegionForType(result,
                                       "typeB",
-                                      Math.Min(90.0, maximumPoint.Theta - CalculateVbw),
-                                      maximumPoint.Theta - CalculateVbw / 2.0,
-                                      maximumPoint.Theta + CalculateVbw / 2.0,
+                                      Math.Min(90.0, maximumPoint.Theta - verticalBeamwidth),
+                                      maximumPoint.Theta - verticalBeamwidth / 2.0,
+                                      maximumPoint.Theta + verticalBeamwidth / 2.0,
                                       0.0,
-                                      servicePhiHalfWidth / 2.0)
+                                      nominalSectorPhi / 2.0)
 
         CalculateAngularRegionForType(result,
                                       "typeC",
                                       0.0,
-                                      maximumPoint.Theta - CalculateVbw,
-                                      maximumPoint.Theta + CalculateVbw,
+                                      maximumPoint.Theta - verticalBeamwidth,
+                                      maximumPoint.Theta + verticalBeamwidth,
                                       0.0,
                                       horizontalBeamwidth.Value)
 
         CalculateAngularRegionForType(result,
                                       "typeD",
                                       0.0,
-                                      maximumPoint.Theta - CalculateVbwElevationCenter,
-                                      maximumPoint.Theta + CalculateVbwElevationCenter,
+                                      maximumPoint.Theta - regionVerticalBeamwidth,
+                                      maximumPoint.Theta + regionVerticalBeamwidth,
                                       0.0,
                                       horizontalBeamwidth.Value)
 
         CalculateAngularRegionForType(result,
                                       "typeE",
-                                      Math.Min(90.0, maximumPoint.Theta - CalculateVbw),
-                                      maximumPoint.Theta - CalculateVbw / 2.0,
-                                      maximumPoint.Theta + CalculateVbw / 2.0,
+                                      Math.Min(90.0, maximumPoint.Theta - verticalBeamwidth),
+                                      maximumPoint.Theta - verticalBeamwidth / 2.0,
+                                      maximumPoint.Theta + verticalBeamwidth / 2.0,
                                       0.0,
-                                      servicePhiHalfWidth / 2.0)
+                                      nominalSectorPhi / 2.0)
     End Sub
 
     ''' <summary>
@@ -779,7 +779,7 @@
             totalPower += weightedPower
 
             '1degree cell data, split...
-            Dim thetaOverlap As Double = LinearCellOverlapFraction(point.Theta, 0.0, theta1, 0.0, 180.0)
+            Dim upperThetaOverlap As Double = LinearCellOverlapFraction(point.Theta, 0.0, theta1, 0.0, 180.0)
             ' Points whose theta lies outside 0..180 add to the total but to no band. Example:
             ' theta 89.7 with theta1 = 90 puts 0.8 of the cell in the upper band.
             Dim middleThetaOverlap As Double = LinearCellOverlapFraction(point.Theta, theta1, theta3, 0.0, 180.0)
@@ -789,7 +789,7 @@
 
             Dim serviceOverlap As Double = serviceThetaOverlap * servicePhiOverlap
 
-            upperAreaPower += weightedPower * thetaOverlap
+            upperAreaPower += weightedPower * upperThetaOverlap
             serviceAreaPower += weightedPower * serviceOverlap
             interferencePower += weightedPower * Math.Max(0.0, middleThetaOverlap - serviceOverlap)
             lowerAreaPower += weightedPower * lowerThetaOverlap
