@@ -870,8 +870,8 @@ Public Class Form1
         Dim resultProgress As New ExportProgress() With {.Total = exportItems.Length}
         Dim failedCount As Integer
         Dim completedCount As Integer
-        Dim progressSyncRoot As New Object()
-        Dim completedLock As New Object()
+        Dim writerLock As New Object()
+        Dim reportLock As New Object()
         Dim lastReportedCount As Integer
 
         ' UTF-8 with a byte-order mark lets spreadsheet programs read the Chinese header text
@@ -911,8 +911,7 @@ Public Class Form1
                                                                          EnsureAngularRegionMetrics(data, nominalSectorPhi)
                                                                      End If
 
-                                                                     Dim row = BuildCsvRow(item.FileName, data, metricType)
-                                                                     rowText = row
+                                                                     rowText = BuildCsvRow(item.FileName, data, metricType)
                                                                  End SyncLock
                                                              Catch ex As Exception
                                                                  Interlocked.Increment(failedCount)
@@ -922,14 +921,14 @@ Public Class Form1
                                                              ' StreamWriter is not thread-safe, so each line is
                                                              ' written under the lock. Rows appear in the order
                                                              ' workers finish, not in import order.
-                                                             SyncLock progressSyncRoot
+                                                             SyncLock writerLock
                                                                  writer.WriteLine(rowText)
                                                              End SyncLock
 
                                                              ' completedCount includes failed rows. The number of
                                                              ' successes is Completed - Failed.
                                                              completed = Interlocked.Increment(completedCount)
-                                                             SyncLock completedLock
+                                                             SyncLock reportLock
                                                                  ' Progress is throttled to about every 1 % plus the
                                                                  ' final item. For example, 2500 files report every
                                                                  ' 25, and fewer than 100 files report every file.
