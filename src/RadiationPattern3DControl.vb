@@ -55,8 +55,7 @@ Public Class RadiationPattern3DControl
 
         ' The loaded palette must supply at least 256 colours, because it is indexed 0..255.
         For index = 0 To colorPixels.Length - 1
-            Dim color = colors(index)
-            colorPixels(index) = color.ToArgb()
+            colorPixels(index) = colors(index).ToArgb()
             farFieldColorPixels(index) = FarFieldPaletteColor(index).ToArgb()
         Next
         activeColorPixels = colorPixels
@@ -191,16 +190,16 @@ Public Class RadiationPattern3DControl
             ToDictionary(Function(group) group.Key, Function(group) group.Max(Function(point) point.Value))
         ' Only even angles are kept, thinning the data to a 2° mesh. Theta wraps around the full
         ' circle below, so at least three theta values are needed.
-        Dim phiIndices = phiValues.
+        Dim evenPhiValues = phiValues.
             Where(Function(value) (value + 90) Mod 2 = 0).
             ToArray()
-        Dim thetaIndices = thetaValues.
+        Dim evenThetaValues = thetaValues.
             Where(Function(value) (value + 180) Mod 2 = 0).
             ToArray()
-        Dim thetaCount = thetaIndices.Length
+        Dim thetaCount = evenThetaValues.Length
 
-        For Each phiHalf In phiIndices
-            For Each theta In thetaIndices
+        For Each phiHalf In evenPhiValues
+            For Each theta In evenThetaValues
                 Dim value As Double
 
                 If Not valuesByCoordinate.TryGetValue(FullThetaHalfPhiKey(phiHalf, theta), value) Then
@@ -212,7 +211,7 @@ Public Class RadiationPattern3DControl
             Next
         Next
 
-        For phiIndex = 0 To phiIndices.Length - 2
+        For phiIndex = 0 To evenPhiValues.Length - 2
             For thetaIndex = 0 To thetaCount - 1
                 Dim nextThetaIndex = (thetaIndex + 1) Mod thetaCount
                 Dim a = phiIndex * thetaCount + thetaIndex
@@ -225,8 +224,8 @@ Public Class RadiationPattern3DControl
             Next
         Next
 
-        CloseFullThetaHalfPhiSeam(phiIndices.Length, thetaIndices, thetaCount)
-        BuildFullThetaHalfPhiInteractiveFaces(phiIndices.Length, thetaIndices, thetaCount)
+        CloseFullThetaHalfPhiSeam(evenPhiValues.Length, evenThetaValues, thetaCount)
+        BuildFullThetaHalfPhiInteractiveFaces(evenPhiValues.Length, evenThetaValues, thetaCount)
     End Sub
 
     ''' <summary>
@@ -280,13 +279,13 @@ Public Class RadiationPattern3DControl
 
         For thetaIndex = 0 To thetaCount - 1
             Dim nextThetaIndex = (thetaIndex + 1) Mod thetaCount
-            Dim oppositeTheta = FindThetaIndex(thetaValues, NormalizeFullTheta(-thetaValues(thetaIndex)))
-            Dim nextOppositeTheta = FindThetaIndex(thetaValues, NormalizeFullTheta(-thetaValues(nextThetaIndex)))
+            Dim oppositeThetaIndex = FindThetaIndex(thetaValues, NormalizeFullTheta(-thetaValues(thetaIndex)))
+            Dim nextOppositeThetaIndex = FindThetaIndex(thetaValues, NormalizeFullTheta(-thetaValues(nextThetaIndex)))
 
-            If oppositeTheta >= 0 AndAlso nextOppositeTheta >= 0 Then
+            If oppositeThetaIndex >= 0 AndAlso nextOppositeThetaIndex >= 0 Then
                 Dim a = lastPhi * thetaCount + thetaIndex
-                Dim b = oppositeTheta
-                Dim c = nextOppositeTheta
+                Dim b = oppositeThetaIndex
+                Dim c = nextOppositeThetaIndex
                 Dim d = lastPhi * thetaCount + nextThetaIndex
 
                 faces.Add(CreateFace(a, b, c))
@@ -545,13 +544,13 @@ Public Class RadiationPattern3DControl
         Dim sinPitch = Math.Sin(pitch)
 
         For index = 0 To modelPoints.Count - 1
-            Dim points = modelPoints(index)
+            Dim modelPoint = modelPoints(index)
             ' Yaw rotates about the vertical axis first, then pitch tilts about the horizontal
             ' axis. Screen Y is negated below so theta 0 points up.
-            Dim x = points.X * cosYaw + points.Z * sinYaw
-            Dim z = -points.X * sinYaw + points.Z * cosYaw
-            Dim y = points.Y * cosPitch - z * sinPitch
-            Dim rotatedZ = points.Y * sinPitch + z * cosPitch
+            Dim x = modelPoint.X * cosYaw + modelPoint.Z * sinYaw
+            Dim z = -modelPoint.X * sinYaw + modelPoint.Z * cosYaw
+            Dim y = modelPoint.Y * cosPitch - z * sinPitch
+            Dim rotatedZ = modelPoint.Y * sinPitch + z * cosPitch
             ' Model radius is at most 1, so rotatedZ stays in -1..1 and the divisor stays between
             ' 2.2 and 4.2, never zero. E.g. a 600x400 drawing area at zoom 1 gives modelScale 552
             ' and 172.5 px per unit at rotatedZ 0.
@@ -561,8 +560,8 @@ Public Class RadiationPattern3DControl
                 CSng(centerX + x * perspective),
                 CSng(centerY - y * perspective),
                 rotatedZ,
-                points.NormalizedValue,
-                points.ColorIndex)
+                modelPoint.NormalizedValue,
+                modelPoint.ColorIndex)
         Next
 
         Dim surface = RasterizeSurface(projected, If(interactionMode, interactiveFaces, faces), width, height)
@@ -727,16 +726,12 @@ Public Class RadiationPattern3DControl
         Dim depthDy = w0Dy * (a.Depth - c.Depth) + w1Dy * (b.Depth - c.Depth)
         Dim colorDx = w0Dx * (a.ColorIndex - c.ColorIndex) + w1Dx * (b.ColorIndex - c.ColorIndex)
         Dim colorDy = w0Dy * (a.ColorIndex - c.ColorIndex) + w1Dy * (b.ColorIndex - c.ColorIndex)
-        Dim w0RowStart = w0Row
-        Dim w1RowStart = w1Row
         Dim w0Start = w0Row * areaInverse
         Dim w1Start = w1Row * areaInverse
         Dim depthRowStart = c.Depth + w0Start * (a.Depth - c.Depth) + w1Start * (b.Depth - c.Depth)
-        Dim colorRowStart = CSng(c.ColorIndex + w0Start * (a.ColorIndex - c.ColorIndex) + w1Start * (b.ColorIndex - c.ColorIndex))
+        Dim colorRowStart = c.ColorIndex + w0Start * (a.ColorIndex - c.ColorIndex) + w1Start * (b.ColorIndex - c.ColorIndex)
 
         For y = minY To maxY
-            Dim w0 = w0RowStart
-            Dim w1 = w1RowStart
             Dim w0Normalized = w0Start
             Dim w1Normalized = w1Start
             Dim depth = depthRowStart
@@ -755,20 +750,16 @@ Public Class RadiationPattern3DControl
                     pixels(y * width + x) = activeColorPixels(shadedIndex)
                 End If
 
-                w0 += w0DxUnit
-                w1 += w1DxUnit
                 w0Normalized += w0Dx
                 w1Normalized += w1Dx
                 depth += depthDx
-                colorIndex += CSng(colorDx)
+                colorIndex += colorDx
             Next
 
-            w0RowStart += w0DyUnit
-            w1RowStart += w1DyUnit
             w0Start += w0Dy
             w1Start += w1Dy
             depthRowStart += depthDy
-            colorRowStart += CSng(colorDy)
+            colorRowStart += colorDy
         Next
     End Sub
 
